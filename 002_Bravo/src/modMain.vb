@@ -1,0 +1,250 @@
+Imports System.IO.Ports
+
+''' <summary>
+''' Sends one receipt to the fiscal register. Each step writes a frame, then waits until the reply
+''' handler reports ACK or EOT, or an error.
+''' </summary>
+Module modMain
+
+#Region "Deklaracii"
+    Private WithEvents comm As New IO.Ports.SerialPort
+
+    ''' <summary>
+    ''' Shared with comm_DataReceived, which runs on a serial port worker thread. CekajMalku is True
+    ''' while a reply is awaited. canContinue turns False on any error reply and is never set back,
+    ''' so the first error ends the run.
+    ''' </summary>
+    Dim CekajMalku As Boolean = True
+    Dim canContinue As Boolean = True
+    Dim _Message As String = ""
+
+#End Region
+
+#Region "Startup"
+    Sub Main()
+
+        Dim oConfig As New Config
+        oConfig.ReadConfig()
+
+        Dim m As String
+        Dim l As New List(Of String)
+
+        Try
+
+            Dim y As New Smetka
+            y.Conf = oConfig
+
+            If My.Computer.FileSystem.FileExists(oConfig.SourcePath & "\Smetka.txt") = True Then
+                y.TipSmetka = Smetka.ENUM_TipSmetka.NORMAL
+                y.ReadFile(oConfig.SourcePath & "\Smetka.txt")
+            End If
+
+            ' This is checked after Smetka.txt, so if both files exist, both are read and the type
+            ' ends as STORNO.
+            If My.Computer.FileSystem.FileExists(oConfig.SourcePath & "\Storno.txt") = True Then
+                y.TipSmetka = Smetka.ENUM_TipSmetka.STORNO
+                y.ReadFile(oConfig.SourcePath & "\Storno.txt")
+            End If
+
+            l = y.GenerateSmetka
+
+            ' With no items, nothing is sent and no file is deleted.
+            If y.Stavki.Count > 0 Then
+                ' inicijalizacija
+                comm.BaudRate = oConfig.BaudRate
+                comm.DtrEnable = oConfig.DTREnable
+                comm.RtsEnable = oConfig.RTSEnable
+                comm.StopBits = oConfig.StopBits
+                comm.Parity = oConfig.Parity
+                comm.Handshake = oConfig.Handshake
+                comm.PortName = "COM" & oConfig.PortNumber.ToString
+
+                If comm.IsOpen = True Then comm.Close()
+                comm.Open()
+                ' Each character goes out as one Windows-1251 byte.
+                comm.Encoding = System.Text.Encoding.GetEncoding(1251)
+
+                ' pocetok
+                DataSend(Chr(ENUM_comm_codes.ENQ))
+
+                ' Leaving Main here skips closing the port and deleting the source file, so a
+                ' failed receipt's file remains. Every wait below behaves the same way.
+                Do While CekajMalku = True
+                    If canContinue = False Then
+                        m = "ERROR 5: " & _Message
+                        LOG.WriteLog(m)
+                        Exit Sub
+                    End If
+                Loop
+
+                ' The header is sent here and again after the second ENQ, just before the payment
+                ' line.
+                DataSend(y.Header.ToCharArray)
+
+                Do While CekajMalku = True
+                    If canContinue = False Then
+                        m = "ERROR Header: " & _Message
+                        LOG.WriteLog(m)
+                        Exit Sub
+                    End If
+                Loop
+
+                ' stavki
+                For Each r As String In l
+                    DataSend(r.ToCharArray)
+
+                    Do While CekajMalku = True
+                        If canContinue = False Then
+                            m = "ERROR Line: " & r & " Message: " & _Message
+                            LOG.WriteLog(m)
+                            Exit Sub
+                        End If
+                    Loop
+                Next
+
+
+                ' sledno pisuvanje
+                DataSend(Chr(4))
+
+                Do While CekajMalku = True
+                    If canContinue = False Then
+                        m = "ERROR 4: " & _Message
+                        LOG.WriteLog(m)
+                        Exit Sub
+                    End If
+                Loop
+
+                ' Kraj
+                DataSend(Chr(ENUM_comm_codes.ENQ))
+
+                Do While CekajMalku = True
+                    If canContinue = False Then
+                        m = "ERROR 5: " & _Message
+                        LOG.WriteLog(m)
+                        Exit Sub
+                    End If
+                Loop
+
+                ' Zabelezi broj na smetka
+                DataSend(y.Header.ToCharArray)
+
+                Do While CekajMalku = True
+                    If canContinue = False Then
+                        m = "ERROR Header: " & _Message
+                        LOG.WriteLog(m)
+                        Exit Sub
+                    End If
+                Loop
+
+                ' The payment line is built from the receipt total, VkupenIznos.
+                DataSend(y.FinishReceipt(y.VkupenIznos).ToCharArray)
+
+                Do While CekajMalku = True
+                    If canContinue = False Then
+                        m = "ERROR Finish Receipt: " & _Message
+                        LOG.WriteLog(m)
+                        Exit Sub
+                    End If
+                Loop
+
+
+                DataSend(Chr(ENUM_comm_codes.EOT))
+
+                Do While CekajMalku = True
+                    If canContinue = False Then
+                        m = "ERROR Lines: " & _Message
+                        LOG.WriteLog(m)
+                        Exit Sub
+                    End If
+                Loop
+
+                ' Reached only when every step was acknowledged, so files are deleted only after a
+                ' complete print.
+                If comm.IsOpen Then comm.Close()
+
+                If oConfig.DeleteAfterPrint = True Then
+                    If My.Computer.FileSystem.FileExists(oConfig.SourcePath & "\Smetka.txt") = True Then
+                        My.Computer.FileSystem.DeleteFile(oConfig.SourcePath & "\Smetka.txt")
+                    End If
+
+                    If My.Computer.FileSystem.FileExists(oConfig.SourcePath & "\Storno.txt") = True Then
+                        My.Computer.FileSystem.DeleteFile(oConfig.SourcePath & "\Storno.txt")
+                    End If
+                End If
+
+            End If
+
+        Catch ex As Exception
+            m = "ERROR Main: " & ex.Message
+            LOG.WriteLog(m)
+        End Try
+
+    End Sub
+
+#End Region
+
+#Region "Send Data"
+    ' -------------------------------------------------------------------------------------------------------------------------
+    Private Sub DataSend(ByVal b() As Char)
+        ' The flag is raised before writing, so an earlier acknowledgement cannot be taken as the
+        ' reply to this frame.
+        CekajMalku = True
+        comm.Write(b, 0, b.Length)
+    End Sub
+
+    Private Sub DataSend(ByVal c As Char)
+        CekajMalku = True
+        comm.Write(c)
+    End Sub
+#End Region
+
+#Region "Receive Data"
+
+    ' -------------------------------------------------------------------------------------------------------------------------
+    Private Sub comm_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles comm.DataReceived
+        ' ReadExisting can return several characters, but only the first decides the outcome.
+        Dim str As String = comm.ReadExisting
+
+        Select Case Asc(str)
+            Case ENUM_comm_codes.ACK
+                CekajMalku = False
+            ' DC2 and DC3 change no flag, so the wait goes on.
+            Case ENUM_comm_codes.DC2
+            Case ENUM_comm_codes.DC3
+            Case ENUM_comm_codes.EOT
+                '' Go isprativme End Of Transmission i go ocekuvame istiot karakter za potvrda
+                CekajMalku = False
+            Case ENUM_comm_codes.ENQ
+                canContinue = False
+                _Message = "ENQ"
+            Case ENUM_comm_codes.ETB
+                canContinue = False
+                _Message = "ETB"
+            Case ENUM_comm_codes.ETX
+                canContinue = False
+                _Message = "ETX"
+            Case ENUM_comm_codes.NAK
+                canContinue = False
+                _Message = "NAK"
+            Case ENUM_comm_codes.RVI
+                canContinue = False
+                _Message = "RVI"
+            Case ENUM_comm_codes.STX
+                canContinue = False
+                _Message = "STX"
+            Case ENUM_comm_codes.WACK
+                canContinue = False
+                _Message = "WACK characters are sending every 1,5 second 9"
+            Case 21
+                canContinue = False
+                _Message = "Wrong PLU base structure"
+            Case Else
+                canContinue = False
+                ' Unknown replies are logged by decimal code, for example "UNKNOWN 7".
+                _Message = "UNKNOWN " & Asc(str)
+        End Select
+
+    End Sub
+#End Region
+
+End Module
