@@ -205,6 +205,7 @@ Module modMain
         ' ReadExisting can return several characters, but only the first decides the outcome.
         Dim str As String = comm.ReadExisting
 
+        ' Each error sets _Message before canContinue, since Main logs the message as soon as the flag turns.
         Select Case Asc(str)
             Case ENUM_comm_codes.ACK
                 CekajMalku = False
@@ -215,33 +216,33 @@ Module modMain
                 '' Go isprativme End Of Transmission i go ocekuvame istiot karakter za potvrda
                 CekajMalku = False
             Case ENUM_comm_codes.ENQ
-                canContinue = False
                 _Message = "ENQ"
+                canContinue = False
             Case ENUM_comm_codes.ETB
-                canContinue = False
                 _Message = "ETB"
+                canContinue = False
             Case ENUM_comm_codes.ETX
-                canContinue = False
                 _Message = "ETX"
+                canContinue = False
             Case ENUM_comm_codes.NAK
-                canContinue = False
                 _Message = "NAK"
+                canContinue = False
             Case ENUM_comm_codes.RVI
-                canContinue = False
                 _Message = "RVI"
+                canContinue = False
             Case ENUM_comm_codes.STX
-                canContinue = False
                 _Message = "STX"
+                canContinue = False
             Case ENUM_comm_codes.WACK
-                canContinue = False
                 _Message = "WACK characters are sending every 1,5 second 9"
+                canContinue = False
             Case 21
-                canContinue = False
                 _Message = "Wrong PLU base structure"
-            Case Else
                 canContinue = False
+            Case Else
                 ' Unknown replies are logged by decimal code, for example "UNKNOWN 7".
                 _Message = "UNKNOWN " & Asc(str)
+                canContinue = False
         End Select
 
     End Sub
