@@ -80,7 +80,9 @@ namespace Device
 
         class Refused : Exception
         {
-            public Refused(string reason) : base(reason) { }
+            // Status byte 0's flag: 0x01 command refused, 0x02 unknown command.
+            public readonly byte Flag;
+            public Refused(string reason, byte flag = 0x01) : base(reason) { Flag = flag; }
         }
 
         class Totals
@@ -149,8 +151,9 @@ namespace Device
                     }
                     catch (Exception e)
                     {
-                        reply = e is Refused ? e.Message : "bad data";
-                        status[0] |= (byte)(reply == "unknown command" ? 0x02 : 0x01);
+                        Refused refusal = e as Refused ?? new Refused("bad data");
+                        reply = refusal.Message;
+                        status[0] |= refusal.Flag;
                         Print("REFUSED " + command + ": " + reply);
                     }
                     status[1] |= (byte)((openKind >= 0 ? 0x01 : 0) | (dayOpen ? 0x02 : 0));
@@ -253,7 +256,7 @@ namespace Device
                         reply.Add(day.Oil.ToString("0.000", CultureInfo.InvariantCulture));
                         return string.Join("\t", reply);
                     default:
-                        throw new Refused("unknown command");
+                        throw new Refused("unknown command", 0x02);
                 }
             }
 
