@@ -123,8 +123,8 @@ Public Class Smetka
     Private Function ConvertToKirilica(ByVal tekst As String) As String
         Dim Izlez As String = tekst
         Try
-            ' An empty name is returned unchanged. Punctuation keys stand for letters here, so a
-            ' name cannot keep a literal ; [ \ ' ^ ] or }.
+            ' An empty name is returned unchanged. Punctuation keys stand for letters here, as on
+            ' the Macedonian keyboard, so a name cannot keep a literal ; [ ] \ ' { } | " or ^.
             If Not tekst = "" Then
                 ' Each replacement produces a Cyrillic character that no later search string
                 ' matches, so one pass never converts a character twice.
@@ -133,7 +133,7 @@ Public Class Smetka
                 Izlez = Izlez.Replace("v", "в")
                 Izlez = Izlez.Replace("g", "г")
                 Izlez = Izlez.Replace("d", "д")
-                Izlez = Izlez.Replace("|", "ѓ")
+                Izlez = Izlez.Replace("]", "ѓ")
                 Izlez = Izlez.Replace("e", "е")
                 Izlez = Izlez.Replace("\", "ж")
                 Izlez = Izlez.Replace("z", "з")
@@ -183,14 +183,14 @@ Public Class Smetka
                 Izlez = Izlez.Replace("R", "Р")
                 Izlez = Izlez.Replace("S", "С")
                 Izlez = Izlez.Replace("T", "Т")
-                Izlez = Izlez.Replace("]", "Ќ")
+                Izlez = Izlez.Replace("""", "Ќ")
                 Izlez = Izlez.Replace("U", "У")
                 Izlez = Izlez.Replace("F", "Ф")
                 Izlez = Izlez.Replace("H", "Х")
                 Izlez = Izlez.Replace("C", "Ц")
                 Izlez = Izlez.Replace("^", "Ч")
                 Izlez = Izlez.Replace("X", "Џ")
-                Izlez = Izlez.Replace("[", "Ш")
+                Izlez = Izlez.Replace("{", "Ш")
             End If
         Catch
         End Try
@@ -274,7 +274,7 @@ Public Class Smetka
 
         ' The text form of Vrednost is split on this separator, so the two must agree for the
         ' fraction to be found.
-        Dim NumberDecimalSeparator As String = My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator
+        Dim NumberDecimalSeparator As String = Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
 
         Dim LocalVrednost As String = Vrednost
         Dim sDec() As String = LocalVrednost.Split(CChar(NumberDecimalSeparator))
@@ -449,12 +449,12 @@ Public Class Smetka
     End Function
 
     ''' <summary>
-    ''' Turns both comma and dot into the installed culture's decimal separator, so "12,50" and
+    ''' Turns both comma and dot into the current culture's decimal separator, so "12,50" and
     ''' "12.50" read the same. A number that also has a thousands separator ends up with two
     ''' separators.
     ''' </summary>
     Private Function ConvertDecimal(ByVal Broj As String) As String
-        Dim NumberDecimalSeparator As String = My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator
+        Dim NumberDecimalSeparator As String = Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
         Broj = Broj.Replace(",", NumberDecimalSeparator)
         Broj = Broj.Replace(".", NumberDecimalSeparator)
 

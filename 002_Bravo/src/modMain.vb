@@ -11,12 +11,14 @@ Module modMain
 
     ''' <summary>
     ''' Shared with comm_DataReceived, which runs on a serial port worker thread. CekajMalku is True
-    ''' while a reply is awaited. canContinue turns False on any error reply and is never set back,
-    ''' so the first error ends the run.
+    ''' while a reply is awaited. canContinue turns False on any error reply, or when no reply has
+    ''' come by Rok, and is never set back, so the first error ends the run.
     ''' </summary>
     Dim CekajMalku As Boolean = True
     Dim canContinue As Boolean = True
     Dim _Message As String = ""
+    Dim Rok As Date
+    Const RokSekundi As Integer = 10
 
 #End Region
 
@@ -69,7 +71,7 @@ Module modMain
 
                 ' Leaving Main here skips closing the port and deleting the source file, so a
                 ' failed receipt's file remains. Every wait below behaves the same way.
-                Do While CekajMalku = True
+                Do While CekajOdgovor()
                     If canContinue = False Then
                         m = "ERROR 5: " & _Message
                         LOG.WriteLog(m)
@@ -81,7 +83,7 @@ Module modMain
                 ' line.
                 DataSend(y.Header.ToCharArray)
 
-                Do While CekajMalku = True
+                Do While CekajOdgovor()
                     If canContinue = False Then
                         m = "ERROR Header: " & _Message
                         LOG.WriteLog(m)
@@ -93,7 +95,7 @@ Module modMain
                 For Each r As String In l
                     DataSend(r.ToCharArray)
 
-                    Do While CekajMalku = True
+                    Do While CekajOdgovor()
                         If canContinue = False Then
                             m = "ERROR Line: " & r & " Message: " & _Message
                             LOG.WriteLog(m)
@@ -106,7 +108,7 @@ Module modMain
                 ' sledno pisuvanje
                 DataSend(Chr(4))
 
-                Do While CekajMalku = True
+                Do While CekajOdgovor()
                     If canContinue = False Then
                         m = "ERROR 4: " & _Message
                         LOG.WriteLog(m)
@@ -117,7 +119,7 @@ Module modMain
                 ' Kraj
                 DataSend(Chr(ENUM_comm_codes.ENQ))
 
-                Do While CekajMalku = True
+                Do While CekajOdgovor()
                     If canContinue = False Then
                         m = "ERROR 5: " & _Message
                         LOG.WriteLog(m)
@@ -128,7 +130,7 @@ Module modMain
                 ' Zabelezi broj na smetka
                 DataSend(y.Header.ToCharArray)
 
-                Do While CekajMalku = True
+                Do While CekajOdgovor()
                     If canContinue = False Then
                         m = "ERROR Header: " & _Message
                         LOG.WriteLog(m)
@@ -139,7 +141,7 @@ Module modMain
                 ' The payment line is built from the receipt total, VkupenIznos.
                 DataSend(y.FinishReceipt(y.VkupenIznos).ToCharArray)
 
-                Do While CekajMalku = True
+                Do While CekajOdgovor()
                     If canContinue = False Then
                         m = "ERROR Finish Receipt: " & _Message
                         LOG.WriteLog(m)
@@ -150,7 +152,7 @@ Module modMain
 
                 DataSend(Chr(ENUM_comm_codes.EOT))
 
-                Do While CekajMalku = True
+                Do While CekajOdgovor()
                     If canContinue = False Then
                         m = "ERROR Lines: " & _Message
                         LOG.WriteLog(m)
@@ -184,16 +186,31 @@ Module modMain
 #End Region
 
 #Region "Send Data"
+    ''' <summary>
+    ''' True while the reply to the last frame is awaited. The fence makes each call read the flags
+    ''' anew from comm_DataReceived's thread. Past Rok with no reply, the wait ends as error TIMEOUT.
+    ''' </summary>
+    Private Function CekajOdgovor() As Boolean
+        Threading.Thread.MemoryBarrier()
+        If CekajMalku AndAlso canContinue AndAlso Date.Now > Rok Then
+            _Message = "TIMEOUT"
+            canContinue = False
+        End If
+        Return CekajMalku
+    End Function
+
     ' -------------------------------------------------------------------------------------------------------------------------
     Private Sub DataSend(ByVal b() As Char)
         ' The flag is raised before writing, so an earlier acknowledgement cannot be taken as the
         ' reply to this frame.
         CekajMalku = True
+        Rok = Date.Now.AddSeconds(RokSekundi)
         comm.Write(b, 0, b.Length)
     End Sub
 
     Private Sub DataSend(ByVal c As Char)
         CekajMalku = True
+        Rok = Date.Now.AddSeconds(RokSekundi)
         comm.Write(c)
     End Sub
 #End Region
@@ -202,48 +219,50 @@ Module modMain
 
     ' -------------------------------------------------------------------------------------------------------------------------
     Private Sub comm_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles comm.DataReceived
-        ' ReadExisting can return several characters, but only the first decides the outcome.
+        ' ReadExisting can return several characters, or none; each decides the outcome in turn.
         Dim str As String = comm.ReadExisting
 
         ' Each error sets _Message before canContinue, since Main logs the message as soon as the flag turns.
-        Select Case Asc(str)
-            Case ENUM_comm_codes.ACK
-                CekajMalku = False
-            ' DC2 and DC3 change no flag, so the wait goes on.
-            Case ENUM_comm_codes.DC2
-            Case ENUM_comm_codes.DC3
-            Case ENUM_comm_codes.EOT
-                '' Go isprativme End Of Transmission i go ocekuvame istiot karakter za potvrda
-                CekajMalku = False
-            Case ENUM_comm_codes.ENQ
-                _Message = "ENQ"
-                canContinue = False
-            Case ENUM_comm_codes.ETB
-                _Message = "ETB"
-                canContinue = False
-            Case ENUM_comm_codes.ETX
-                _Message = "ETX"
-                canContinue = False
-            Case ENUM_comm_codes.NAK
-                _Message = "NAK"
-                canContinue = False
-            Case ENUM_comm_codes.RVI
-                _Message = "RVI"
-                canContinue = False
-            Case ENUM_comm_codes.STX
-                _Message = "STX"
-                canContinue = False
-            Case ENUM_comm_codes.WACK
-                _Message = "WACK characters are sending every 1,5 second 9"
-                canContinue = False
-            Case 21
-                _Message = "Wrong PLU base structure"
-                canContinue = False
-            Case Else
-                ' Unknown replies are logged by decimal code, for example "UNKNOWN 7".
-                _Message = "UNKNOWN " & Asc(str)
-                canContinue = False
-        End Select
+        For Each c As Char In str
+            Select Case Asc(c)
+                Case ENUM_comm_codes.ACK
+                    CekajMalku = False
+                ' DC2 and DC3 change no flag, so the wait goes on.
+                Case ENUM_comm_codes.DC2
+                Case ENUM_comm_codes.DC3
+                Case ENUM_comm_codes.EOT
+                    '' Go isprativme End Of Transmission i go ocekuvame istiot karakter za potvrda
+                    CekajMalku = False
+                Case ENUM_comm_codes.ENQ
+                    _Message = "ENQ"
+                    canContinue = False
+                Case ENUM_comm_codes.ETB
+                    _Message = "ETB"
+                    canContinue = False
+                Case ENUM_comm_codes.ETX
+                    _Message = "ETX"
+                    canContinue = False
+                Case ENUM_comm_codes.NAK
+                    _Message = "NAK"
+                    canContinue = False
+                Case ENUM_comm_codes.RVI
+                    _Message = "RVI"
+                    canContinue = False
+                Case ENUM_comm_codes.STX
+                    _Message = "STX"
+                    canContinue = False
+                Case ENUM_comm_codes.WACK
+                    _Message = "WACK characters are sending every 1,5 second 9"
+                    canContinue = False
+                Case 21
+                    _Message = "Wrong PLU base structure"
+                    canContinue = False
+                Case Else
+                    ' Unknown replies are logged by decimal code, for example "UNKNOWN 7".
+                    _Message = "UNKNOWN " & Asc(c)
+                    canContinue = False
+            End Select
+        Next
 
     End Sub
 #End Region

@@ -1,7 +1,7 @@
 // Stand-in for the fiscal printer, a device that is not rebuilt here: a plain program on the far end
 // of the virtual serial cable that prints to a tape file and answers in one of two protocols,
 // "bravo" or "ecr" (stubs/README.md gives both).
-// Usage: Device.exe CABLE-END bravo|ecr TAPE [paper-end|printer-detached|memory-detached|memory-full|fatal]
+// Usage: Device.exe CABLE-END bravo|ecr TAPE [paper-end|printer-detached|memory-detached|memory-full|fatal|busy]
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -13,7 +13,7 @@ namespace Device
 {
     class Program
     {
-        const byte STX = 2, ETX = 3, EOT = 4, ENQ = 5, ACK = 6, NAK = 21, ETB = 23;
+        const byte STX = 2, ETX = 3, EOT = 4, ENQ = 5, ACK = 6, DC2 = 18, NAK = 21, ETB = 23;
         static readonly Encoding Cp1251 = Encoding.GetEncoding(1251);
         static readonly string[] Conditions = { "paper-end", "printer-detached", "memory-detached", "memory-full", "fatal" };
         static Stream input, output;
@@ -26,7 +26,7 @@ namespace Device
             output = new FileStream(args[0], FileMode.Open, FileAccess.Write, FileShare.ReadWrite, 1);
             tape = args[2];
             condition = args.Length > 3 ? Array.IndexOf(Conditions, args[3]) + 1 : 0;
-            if (args[1] == "bravo") Bravo(); else new Ecr().Serve();
+            if (args[1] == "bravo") Bravo(args.Length > 3 && args[3] == "busy"); else new Ecr().Serve();
         }
 
         static byte Next()
@@ -51,8 +51,8 @@ namespace Device
 
         // ENQ is answered ACK and EOT with EOT; a frame STX text ETX|ETB and four hex digits is
         // answered ACK when the digits are the checksum of text and terminator, NAK otherwise. Every
-        // answer is NAK while the printer is in a condition.
-        static void Bravo()
+        // answer is NAK while the printer is in a condition; when busy, DC2 comes before it in the same write.
+        static void Bravo(bool busy)
         {
             while (true)
             {
@@ -74,7 +74,7 @@ namespace Device
                     answer = checksum == crc.ToString("X4") ? ACK : NAK;
                 }
                 else continue;
-                Send(new[] { condition == 0 ? answer : NAK });
+                Send(busy ? new[] { DC2, answer } : new[] { condition == 0 ? answer : NAK });
             }
         }
 

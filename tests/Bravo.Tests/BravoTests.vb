@@ -55,6 +55,30 @@ Public Class BravoTests
         End Using
     End Sub
 
+    ''' <summary>A printer that never answers (one that speaks the other protocol): the wait ends and is logged.</summary>
+    <Fact>
+    Public Sub SilentPrinterTimesOut()
+        Using r As New Rig(Path.Combine("002_Bravo", "src", "bin", "Debug", "net48"))
+            r.StartDevice("COM3", "ecr")
+            r.Write("Smetka.txt", "mleko;1;A;10" & vbCrLf)
+            Run(r)
+            Assert.Contains("ERROR 5: TIMEOUT", r.Read("Bravo.log"))
+            Assert.NotNull(r.Read("Smetka.txt"))
+        End Using
+    End Sub
+
+    ''' <summary>The status character DC2 read together with the ACK after it.</summary>
+    <Fact>
+    Public Sub StatusCharacterBeforeReplyIsPassedOver()
+        Using r = NewRig("busy")
+            r.Write("Smetka.txt", "mleko;1;A;10" & vbCrLf)
+            Run(r)
+            Assert.Null(r.Read("Bravo.log"))
+            Assert.EndsWith("EOT" & vbLf, r.Read("tape.txt"))
+            Assert.Null(r.Read("Smetka.txt"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub MissingConfigNodeIsLogged()
         Using r = NewRig()
