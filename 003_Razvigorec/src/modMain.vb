@@ -83,8 +83,7 @@ Module modMain
             Exit Sub
         End If
 
-        ' Same commands as the assembly-named .txt file. Only the cash amount on #G is read
-        ' differently, with the dot-decimal parser.
+        ' Same commands as the assembly-named .txt file.
         If My.Computer.FileSystem.FileExists(My.Application.Info.DirectoryPath & "\Razvig.txt") Then
             ParseFileTxtSkrateno()
             My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath & "\Razvig.txt")
@@ -191,7 +190,7 @@ Module modMain
     ''' <summary>
     ''' Parses a number that uses "." as the decimal point, whatever the current culture. For
     ''' example, "12.50" joins to "1250", which is divided by 10^2 to give 12.5. Text without a dot
-    ''' goes to CDec, which follows the current culture. Any failure returns 0.
+    ''' goes to CDec, which follows the current culture. Text that is not a number throws.
     ''' </summary>
     Private Function FormatNumber(ByVal Broj As String) As Decimal
 
@@ -209,7 +208,7 @@ Module modMain
             Return result
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Function
@@ -353,7 +352,7 @@ Module modMain
             strReplyFromECR &= ex.Message
             strReplyFromECR &= "****** Error Parse File ******"
         Finally
-            filestream.Close()
+            If filestream IsNot Nothing Then filestream.Close()
             filestream = Nothing
         End Try
 
@@ -392,11 +391,10 @@ Module modMain
                 ElseIf ln.StartsWith("#X") Then
                     X_Report()
                 ElseIf ln.StartsWith("#I") Then
-                    ' CDec follows the current culture, so the decimal separator here depends on
-                    ' the machine's settings.
-                    CasheIn(CDec(ln.Replace("#I", "")))
+                    ' Amounts use "." as the decimal point, as the usage text says.
+                    CasheIn(FormatNumber(ln.Replace("#I", "")))
                 ElseIf ln.StartsWith("#O") Then
-                    CasheOut(CDec(ln.Replace("#O", "")))
+                    CasheOut(FormatNumber(ln.Replace("#O", "")))
                 ElseIf ln.StartsWith("#Y") Then
                     DeviceDateTime()
                 ElseIf ln.StartsWith("#R") Then
@@ -420,7 +418,7 @@ Module modMain
                         ' amount is also sent as 0.
                         If ln.Replace("#G", "").Length > 0 Then
                             Try
-                                PaymentAmount = CDec(ln.Replace("#G", ""))
+                                PaymentAmount = FormatNumber(ln.Replace("#G", ""))
                             Catch ex As Exception
                                 PaymentAmount = 0
                             End Try
@@ -452,8 +450,8 @@ Module modMain
                         tmStavka.Cena = FormatNumber(strStavkaParts(2))
                         tmStavka.Kolicina = FormatNumber(strStavkaParts(3))
 
-                        ' When flags are present, both must be given, because a line with exactly
-                        ' five fields throws and ends parsing. Accepted "yes" values are "1", "T",
+                        ' The mineral oil flag may be left out after the Macedonian one, and then
+                        ' means No. Accepted "yes" values are "1", "T",
                         ' "YES", "DA", "ДА", Cyrillic "Т" or "-1", in any case; anything else
                         ' means No. Without flags the item keeps the Stavka defaults.
                         If strStavkaParts.Length > 4 Then
@@ -464,7 +462,7 @@ Module modMain
                                     tmStavka.MakedonskiProizvod = RenlaRia.Fiscal.Razvigorec.clsRazvigorec.MacedonianProduct.No
                             End Select
 
-                            Select Case strStavkaParts(5).ToUpper
+                            Select Case If(strStavkaParts.Length > 5, strStavkaParts(5), "").ToUpper
                                 Case "1", "T", "YES", "DA", "ДА", "Т", "-1"
                                     tmStavka.MineralnoMaslo = RenlaRia.Fiscal.Razvigorec.clsRazvigorec.MineralOil.Yes
                                 Case Else
@@ -490,7 +488,7 @@ Module modMain
             strReplyFromECR &= ex.Message
             strReplyFromECR &= "****** Error Parse File ******"
         Finally
-            filestream.Close()
+            If filestream IsNot Nothing Then filestream.Close()
         End Try
 
         WriteLogFile()
@@ -501,9 +499,9 @@ Module modMain
     ''' </summary>
     Private Sub ParseFileBravo()
 
-        ' Reads Smetka.txt. Commands run as in the .txt format, but every line, command lines
-        ' included, is also read as an item in the layout name;quantity;VAT;price. Items are never
-        ' marked as Macedonian products or mineral oil.
+        ' Reads Smetka.txt. Commands run as in the .txt format, and every other line is read as
+        ' an item in the layout name;quantity;VAT;price. Items are never marked as Macedonian
+        ' products or mineral oil.
         Dim filestream As IO.StreamReader = Nothing
         Dim isFiskalna As Boolean = False
         Dim lstStavki As New List(Of RenlaRia.Fiscal.Razvigorec.Stavka)
@@ -524,9 +522,9 @@ Module modMain
                 ElseIf ln.StartsWith("#X") Then
                     X_Report()
                 ElseIf ln.StartsWith("#I") Then
-                    CasheIn(CDec(ln.Replace("#I", "")))
+                    CasheIn(FormatNumber(ln.Replace("#I", "")))
                 ElseIf ln.StartsWith("#O") Then
-                    CasheOut(CDec(ln.Replace("#O", "")))
+                    CasheOut(FormatNumber(ln.Replace("#O", "")))
                 ElseIf ln.StartsWith("#Y") Then
                     DeviceDateTime()
                 ElseIf ln.StartsWith("#R") Then
@@ -535,7 +533,7 @@ Module modMain
                     DailyTotals()
                 ElseIf ln.StartsWith("#C") Then
                     CancelReceipt()
-                    Exit While
+                    Exit Try
                 ElseIf ln.StartsWith("#N") Then
                     PrintNonFiscal(ln.Replace("#N", ""))
                 ElseIf ln.StartsWith("#F") Then
@@ -543,6 +541,7 @@ Module modMain
                 ElseIf ln.StartsWith("#S") Then
                     isStorna = True
                 End If
+                If ln.StartsWith("#") Then Continue While
 
                 Dim strStavkaParts As String() = ln.Split(";")
                 Dim tmStavka As New RenlaRia.Fiscal.Razvigorec.Stavka
@@ -565,16 +564,16 @@ Module modMain
                 tmStavka.MineralnoMaslo = RenlaRia.Fiscal.Razvigorec.clsRazvigorec.MineralOil.No
                 lstStavki.Add(tmStavka)
             End While
+            ' Reached only when the whole file was read, so a parse error or #C prints nothing. It
+            ' is always paid in cash with no tendered amount, and it is a refund only if a #S line
+            ' was seen.
+            PecatiSmetkaFiskalna(lstStavki.ToArray, RenlaRia.Fiscal.Razvigorec.clsRazvigorec.PaymentType.VoGotovo, isStorna, 0)
         Catch ex As Exception
             strReplyFromECR &= "!!!!!! Error Parse File !!!!!!"
             strReplyFromECR &= ex.Message
             strReplyFromECR &= "****** Error Parse File ******"
         Finally
-            ' Runs in Finally, so the receipt is sent even after a parse error, with the items
-            ' read up to that point. It is always paid in cash with no tendered amount, and it is
-            ' a refund only if a #S line was seen.
-            PecatiSmetkaFiskalna(lstStavki.ToArray, RenlaRia.Fiscal.Razvigorec.clsRazvigorec.PaymentType.VoGotovo, isStorna, 0)
-            filestream.Close()
+            If filestream IsNot Nothing Then filestream.Close()
         End Try
 
         WriteLogFile()
@@ -617,14 +616,14 @@ Module modMain
                 tmStavka.MineralnoMaslo = RenlaRia.Fiscal.Razvigorec.clsRazvigorec.MineralOil.No
                 lstStavki.Add(tmStavka)
             End While
+            ' Reached only when the whole file was read, so a parse error prints nothing.
+            PecatiSmetkaFiskalna(lstStavki.ToArray, RenlaRia.Fiscal.Razvigorec.clsRazvigorec.PaymentType.VoGotovo, True, 0)
         Catch ex As Exception
             strReplyFromECR &= "!!!!!! Error Parse File !!!!!!"
             strReplyFromECR &= ex.Message
             strReplyFromECR &= "****** Error Parse File ******"
         Finally
-            ' Runs even after a parse error, with the items read so far.
-            PecatiSmetkaFiskalna(lstStavki.ToArray, RenlaRia.Fiscal.Razvigorec.clsRazvigorec.PaymentType.VoGotovo, True, 0)
-            filestream.Close()
+            If filestream IsNot Nothing Then filestream.Close()
         End Try
 
         WriteLogFile()
@@ -666,13 +665,13 @@ Module modMain
                 tmStavka.MineralnoMaslo = RenlaRia.Fiscal.Razvigorec.clsRazvigorec.MineralOil.No
                 lstStavki.Add(tmStavka)
             End While
+            PecatiSmetkaFiskalna(lstStavki.ToArray, RenlaRia.Fiscal.Razvigorec.clsRazvigorec.PaymentType.VoGotovo, True, 0)
         Catch ex As Exception
             strReplyFromECR &= "!!!!!! Error Parse File !!!!!!"
             strReplyFromECR &= ex.Message
             strReplyFromECR &= "****** Error Parse File ******"
         Finally
-            PecatiSmetkaFiskalna(lstStavki.ToArray, RenlaRia.Fiscal.Razvigorec.clsRazvigorec.PaymentType.VoGotovo, True, 0)
-            filestream.Close()
+            If filestream IsNot Nothing Then filestream.Close()
         End Try
 
         WriteLogFile()
@@ -707,9 +706,9 @@ Module modMain
                 ElseIf ln.StartsWith("#X") Then
                     X_Report()
                 ElseIf ln.StartsWith("#I") Then
-                    CasheIn(CDec(ln.Replace("#I", "")))
+                    CasheIn(FormatNumber(ln.Replace("#I", "")))
                 ElseIf ln.StartsWith("#O") Then
-                    CasheOut(CDec(ln.Replace("#O", "")))
+                    CasheOut(FormatNumber(ln.Replace("#O", "")))
                 ElseIf ln.StartsWith("#Y") Then
                     DeviceDateTime()
                 ElseIf ln.StartsWith("#R") Then
@@ -731,9 +730,8 @@ Module modMain
                     If ln.StartsWith("#G") Then
                         If ln.Replace("#G", "").Length > 0 Then
                             Try
-                                ' Unlike ParseFileTxt, the amount is read with "." as the decimal
-                                ' point regardless of culture, and FormatNumber already returns 0
-                                ' on bad input.
+                                ' As in ParseFileTxt, the amount is read with "." as the decimal
+                                ' point regardless of culture.
                                 PaymentAmount = FormatNumber(ln.Replace("#G", ""))
                             Catch ex As Exception
                                 PaymentAmount = 0
@@ -772,7 +770,7 @@ Module modMain
                                     tmStavka.MakedonskiProizvod = RenlaRia.Fiscal.Razvigorec.clsRazvigorec.MacedonianProduct.No
                             End Select
 
-                            Select Case strStavkaParts(5).ToUpper
+                            Select Case If(strStavkaParts.Length > 5, strStavkaParts(5), "").ToUpper
                                 Case "1", "T", "YES", "DA", "ДА", "Т", "-1"
                                     tmStavka.MineralnoMaslo = RenlaRia.Fiscal.Razvigorec.clsRazvigorec.MineralOil.Yes
                                 Case Else
@@ -795,7 +793,7 @@ Module modMain
             strReplyFromECR &= ex.Message
             strReplyFromECR &= "****** Error Parse File ******"
         Finally
-            filestream.Close()
+            If filestream IsNot Nothing Then filestream.Close()
         End Try
 
         WriteLogFile()

@@ -63,29 +63,52 @@ Public Class RazvigorecTests
     <Fact>
     Public Sub TxtFileCommands()
         Using r = NewRig()
-            Run(r, "Razvigorec.txt", "#I100" & vbCrLf & "#O20,5" & vbCrLf & "#Nhello" & vbCrLf & "#X" & vbCrLf &
+            Run(r, "Razvigorec.txt", "#I100.00" & vbCrLf & "#O20,5" & vbCrLf & "#Nhello" & vbCrLf & "#X" & vbCrLf &
                 "#F" & vbCrLf & "@Mleko;A;12.50;2" & vbCrLf & "#R" & vbCrLf & "#K" & vbCrLf & "@never;A;1;1" & vbCrLf)
             Assert.Contains("Реден број на сметка во денот: 1" & vbCrLf & "Неплатен износ: 25,00" & vbCrLf, r.Read("Razvigorec.log"))
             Run(r, "Razvigorec.txt", "#S" & vbCrLf & "@Mleko;A;12.50;1" & vbCrLf & "#C" & vbCrLf & "#G" & vbCrLf)
             Run(r, "Razvigorec.txt", "#Y" & vbCrLf & "#T" & vbCrLf & "#Z" & vbCrLf & "#P" & Today & ";" & Today & vbCrLf &
-                "#D" & Today & ";" & Today & vbCrLf & "#F" & vbCrLf & "@Sok;B;2;1" & vbCrLf & "#G5" & vbCrLf)
+                "#D" & Today & ";" & Today & vbCrLf & "#F" & vbCrLf & "@Sok;B;2;1" & vbCrLf & "#G5.50" & vbCrLf)
             Dim log As String = r.Read("Razvigorec.log")
             Assert.Contains("Датум на фискалниот апарат: " & Date.Today.ToString("dd.MM.yy") & vbCrLf, log)
             Assert.Contains("Број на фискални сметки: 1" & vbCrLf, log)
             Assert.Matches("^CASH IN 100.00\nCASH OUT 20.50\nhello\nX REPORT(.|\n)*FISCAL RECEIPT 1\nMleko  A  12.50 x 2.000 = 25.00\n" &
                 "RECEIPT TOTALS\nTOTAL 25.00\nCARD 0.00\nREFUND RECEIPT 2\nMleko  A  12.50 x 1.000 = 12.50\nRECEIPT CANCELLED\n" &
                 "DATE AND TIME\nDAILY TOTALS\nZ REPORT(.|\n)*PERIODIC REPORT(.|\n)*DETAILED PERIODIC REPORT(.|\n)*" &
-                "FISCAL RECEIPT 1\nSok  B  2.00 x 1.000 = 2.00\nTOTAL 2.00\nCASH 5.00\n$", r.Read("tape.txt"))
+                "FISCAL RECEIPT 1\nSok  B  2.00 x 1.000 = 2.00\nTOTAL 2.00\nCASH 5.50\n$", r.Read("tape.txt"))
         End Using
     End Sub
 
     <Fact>
     Public Sub BravoFilesPrintSaleAndRefund()
         Using r = NewRig()
-            Run(r, "smetka.txt", "mleko;2;A;12,50" & vbCrLf)
+            Run(r, "smetka.txt", "#Nhello" & vbCrLf & "mleko;2;A;12,50" & vbCrLf)
             Run(r, "storno.txt", "sok;1;B;10" & vbCrLf)
-            Assert.Equal("FISCAL RECEIPT 1" & vbLf & "mleko  A  12.50 x 2.000 = 25.00" & vbLf & "TOTAL 25.00" & vbLf & "CASH 0.00" & vbLf &
+            Assert.Equal("hello" & vbLf & "FISCAL RECEIPT 1" & vbLf & "mleko  A  12.50 x 2.000 = 25.00" & vbLf & "TOTAL 25.00" & vbLf & "CASH 0.00" & vbLf &
                 "REFUND RECEIPT 2" & vbLf & "sok  B  10.00 x 1.000 = 10.00  MK" & vbLf & "TOTAL 10.00" & vbLf & "CASH 0.00" & vbLf, r.Read("tape.txt"))
+        End Using
+    End Sub
+
+    ''' <summary>A line that can't be read, or #C, leaves the receipt unprinted.</summary>
+    <Fact>
+    Public Sub BravoFilesPrintNothingAfterErrorOrCancel()
+        Using r = NewRig()
+            Run(r, "Smetka.txt", "mleko;2;A;12,50" & vbCrLf & "leb;1" & vbCrLf)
+            Assert.Contains("!!!!!! Error Parse File !!!!!!", r.Read("Razvigorec.log"))
+            Run(r, "Storno.txt", "sok;1;B;10" & vbCrLf & "leb" & vbCrLf)
+            Run(r, "Smetka.txt", "mleko;2;A;12,50" & vbCrLf & "#C" & vbCrLf)
+            Assert.Equal("RECEIPT CANCELLED" & vbLf, r.Read("tape.txt"))
+        End Using
+    End Sub
+
+    ''' <summary>An input file that can't be opened (here a socket) is logged and removed.</summary>
+    <Fact>
+    Public Sub UnopenableFileIsLogged()
+        Using r = NewRig(), s As New Net.Sockets.Socket(Net.Sockets.AddressFamily.Unix, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Unspecified)
+            s.Bind(New Net.Sockets.UnixDomainSocketEndPoint(Path.Combine(r.Folder, "PF500.in")))
+            r.Mono("Razvigorec.exe")
+            Assert.Contains("!!!!!! Error Parse File !!!!!!", r.Read("Razvigorec.log"))
+            Assert.Null(r.Read("PF500.in"))
         End Using
     End Sub
 
@@ -130,15 +153,16 @@ Public Class RazvigorecTests
         End Using
     End Sub
 
-    ''' <summary>VAT letters in Latin or Cyrillic, name cleanup, the yes-values of the two flags, and a
-    ''' parse error that ends the file.</summary>
+    ''' <summary>VAT letters in Latin or Cyrillic, name cleanup, the yes-values of the two flags, the
+    ''' Macedonian flag alone, and a parse error that ends the file.</summary>
     <Fact>
     Public Sub ItemLineRules()
         Using r = NewRig()
             Run(r, "Razvigorec.txt", "#F" & vbCrLf & "@a/b-c:d;V;1;1;DA;0" & vbCrLf & "@e;Г;2.5;1;ДА;-1" & vbCrLf & "@f;б;1;1;0;no" & vbCrLf & "#G10" & vbCrLf)
             Assert.Equal("FISCAL RECEIPT 1" & vbLf & "a b c d  C  1.00 x 1.000 = 1.00  MK" & vbLf & "e  D  2.50 x 1.000 = 2.50  MK  MARKED OIL" & vbLf &
                 "f  B  1.00 x 1.000 = 1.00" & vbLf & "TOTAL 4.50" & vbLf & "CASH 10.00" & vbLf, r.Read("tape.txt"))
-            Run(r, "Razvigorec.txt", "#F" & vbCrLf & "@x;A;1;1;1" & vbCrLf & "#G10" & vbCrLf)
+            Run(r, "Razvigorec.txt", "#F" & vbCrLf & "@x;A;1;1;1" & vbCrLf & "@y;A;1" & vbCrLf & "#G10" & vbCrLf)
+            Assert.EndsWith("x  A  1.00 x 1.000 = 1.00  MK" & vbLf, r.Read("tape.txt"))
             Assert.Contains("!!!!!! Error Parse File !!!!!!", r.Read("Razvigorec.log"))
         End Using
     End Sub
