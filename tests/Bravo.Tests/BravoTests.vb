@@ -4,9 +4,9 @@ Imports Xunit
 ''' <summary>Bravo.exe run through the launcher, with the printer stand-in on ./COM3.</summary>
 Public Class BravoTests
 
-    Private Shared Function NewRig(Optional ByVal Condition As String = "") As Rig
+    Private Shared Function NewRig(Optional ByVal Condition As String = "", Optional ByVal Protocol As String = "bravo") As Rig
         Dim r As New Rig(Path.Combine("002_Bravo", "src", "bin", "Debug", "net48"))
-        r.StartDevice("COM3", "bravo", Condition)
+        r.StartDevice("COM3", Protocol, Condition)
         Return r
     End Function
 
@@ -58,8 +58,7 @@ Public Class BravoTests
     ''' <summary>A printer that never answers (one that speaks the other protocol): the wait ends and is logged.</summary>
     <Fact>
     Public Sub SilentPrinterTimesOut()
-        Using r As New Rig(Path.Combine("002_Bravo", "src", "bin", "Debug", "net48"))
-            r.StartDevice("COM3", "ecr")
+        Using r = NewRig(Protocol:="ecr")
             r.Write("Smetka.txt", "mleko;1;A;10" & vbCrLf)
             Run(r)
             Assert.Contains("ERROR 5: TIMEOUT", r.Read("Bravo.log"))
