@@ -223,7 +223,7 @@ Public Class Smetka
 
 
     ''' <summary>
-    ''' Checksum of the text exactly as passed in. Callers add the leading Chr(2) only afterwards,
+    ''' Checksum of the text exactly as passed in. Callers add the leading STX only afterwards,
     ''' so it is not included.
     ''' </summary>
     Public Function GetCRC(ByVal paket As String) As String
@@ -372,13 +372,13 @@ Public Class Smetka
 #End Region
 #Region "Prompri"
     Public Function Header() As String
-        Dim PF As String = Chr(2)
+        Dim PF As String = Chr(ENUM_comm_codes.STX)
         PF &= "Sq1"
         PF &= Space(17)
         PF &= "0"
         PF &= Space(17)
         PF &= "0"
-        PF &= Chr(3)
+        PF &= Chr(ENUM_comm_codes.ETX)
         ' This checksum is a fixed literal and does not follow changes to the text before it.
         PF &= "006D"
 
@@ -387,7 +387,7 @@ Public Class Smetka
 
     ''' <summary>
     ''' Layout: Dq, type, 18-character name, one tax-group character, price, quantity, amount, 11
-    ''' spaces, Chr(3). DDV must be exactly one character, or every later field shifts.
+    ''' spaces, ETX. DDV must be exactly one character, or every later field shifts.
     ''' </summary>
     Public Function PrintLine(ByVal Akcija As Integer, ByVal S As Stavka) As String
         Dim PL As String = "Dq"
@@ -410,11 +410,11 @@ Public Class Smetka
         ' Example: price 12.5 and quantity 2 give "      2500".
         PL &= BT(S.Cena * S.Kol, 2)
         PL &= Microsoft.VisualBasic.Space(11)
-        PL &= Chr(3)
+        PL &= Chr(ENUM_comm_codes.ETX)
 
         ' Order matters: the checksum is taken over the body ending with the terminator, and
-        ' Chr(2) is prepended after that.
-        PL = Chr(2) & PL & GetCRC(PL)
+        ' STX is prepended after that.
+        PL = Chr(ENUM_comm_codes.STX) & PL & GetCRC(PL)
 
         Return PL
     End Function
@@ -424,10 +424,10 @@ Public Class Smetka
     Public Function CancelReceipt() As String
         Dim CR As String = "Dq3"
         CR &= Microsoft.VisualBasic.Space(60)
-        CR &= Chr(23)
+        CR &= Chr(ENUM_comm_codes.ETB)
 
-        ' The checksum covers the body including Chr(23), but not the Chr(2) added in front.
-        CR = Chr(2) & CR & GetCRC(CR)
+        ' The checksum covers the body including ETB, but not the STX added in front.
+        CR = Chr(ENUM_comm_codes.STX) & CR & GetCRC(CR)
         Return CR
     End Function
 
@@ -442,9 +442,9 @@ Public Class Smetka
         CR &= "         0"
         CR &= "         0"
         CR &= "         0"
-        CR &= Chr(3)
+        CR &= Chr(ENUM_comm_codes.ETX)
 
-        CR = Chr(2) & CR & GetCRC(CR)
+        CR = Chr(ENUM_comm_codes.STX) & CR & GetCRC(CR)
         Return CR
     End Function
 

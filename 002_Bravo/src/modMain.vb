@@ -106,7 +106,7 @@ Module modMain
 
 
                 ' sledno pisuvanje
-                DataSend(Chr(4))
+                DataSend(Chr(ENUM_comm_codes.EOT))
 
                 Do While CekajOdgovor()
                     If canContinue = False Then
@@ -254,7 +254,7 @@ Module modMain
                 Case ENUM_comm_codes.WACK
                     _Message = "WACK characters are sending every 1,5 second 9"
                     canContinue = False
-                Case 21
+                Case ENUM_comm_codes.NAK
                     _Message = "Wrong PLU base structure"
                     canContinue = False
                 Case Else
