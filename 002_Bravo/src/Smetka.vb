@@ -75,28 +75,28 @@ Public Class Smetka
         ReadFile(SmetkaFajl)
     End Sub
 
-#Region "Properties"
+#Region "Methods"
     'Se cita datoteka
     Public Function ReadFile(ByVal SmetkaFile As String) As Boolean
         ' Rows are numbered from 1 in file order. Each row needs four fields: name, quantity, tax
         ' group and price. A shorter row throws, is logged, and makes the result False, but rows
         ' already added stay in Stavki and VkupenIznos.
-        Dim Smetka = 1
+        Dim Broj = 1
         Try
             If (My.Computer.FileSystem.FileExists(SmetkaFile)) Then
                 Using parser As FileIO.TextFieldParser = New FileIO.TextFieldParser(SmetkaFile, Encoding.GetEncoding(1251))
                     parser.SetDelimiters(New String() {_Conf.Delimiter})
                     While Not parser.EndOfData
-                        Dim Stavka() As String = parser.ReadFields()
+                        Dim Fields() As String = parser.ReadFields()
                         Dim S As Stavka = New Stavka()
-                        S.Broj = Smetka
-                        S.Naziv = ConvertToKirilica(Stavka(0))
-                        S.Kol = ConvertDecimal(Stavka(1))
-                        S.DDV = ConvertDDV(Stavka(2))
-                        S.Cena = ConvertDecimal(Stavka(3))
+                        S.Broj = Broj
+                        S.Naziv = ConvertToKirilica(Fields(0))
+                        S.Kol = ConvertDecimal(Fields(1))
+                        S.DDV = ConvertDDV(Fields(2))
+                        S.Cena = ConvertDecimal(Fields(3))
                         _VkupenIznos += S.Kol * S.Cena
 
-                        Smetka += 1
+                        Broj += 1
 
                         _Stavki.Add(S)
                     End While
@@ -203,8 +203,7 @@ Public Class Smetka
     ''' </summary>
     Private Function ConvertDDV(ByVal tekst As String) As String
         Dim Izlez = tekst
-        Dim M = tekst
-        Select Case M
+        Select Case tekst
             Case "a", "A", "а", "А"
                 Izlez = "A"
             Case "b", "B", "б", "Б"
@@ -227,7 +226,6 @@ Public Class Smetka
     ''' so it is not included.
     ''' </summary>
     Public Function GetCRC(ByVal paket As String) As String
-        Dim Oddzaden As Long = 0
         Dim CRC As Long = 0
         Dim hex As String
         Dim i As Long
@@ -241,12 +239,12 @@ Public Class Smetka
         ' Character codes up to 255 shifted by at most 8 bits stay within 16 bits, so the padded
         ' result is four hex digits.
         hex = Conversion.Hex(CRC)
-        Dim o As String = ""
+        Dim Padding As String = ""
         For j As Integer = 1 To 4 - Len(hex)
-            o = o & "0"
+            Padding = Padding & "0"
         Next
 
-        Return o & hex
+        Return Padding & hex
     End Function
 
     ''' <summary>
@@ -365,12 +363,12 @@ Public Class Smetka
     ''' substitutes.
     ''' </summary>
     Public Function To1251(ByVal Tekst As String) As String
-        Dim utf8Bytes() As Byte = Encoding.GetEncoding(1251).GetBytes(Tekst)
-        Return Encoding.GetEncoding(1251).GetString(utf8Bytes)
+        Dim cp1251Bytes() As Byte = Encoding.GetEncoding(1251).GetBytes(Tekst)
+        Return Encoding.GetEncoding(1251).GetString(cp1251Bytes)
     End Function
 
 #End Region
-#Region "Prompri"
+#Region "Printer commands"
     Public Function Header() As String
         Dim PF As String = Chr(ENUM_comm_codes.STX)
         PF &= "Sq1"

@@ -29,29 +29,29 @@ Module modMain
         oConfig.ReadConfig()
 
         Dim m As String
-        Dim l As New List(Of String)
+        Dim Lines As List(Of String)
 
         Try
 
-            Dim y As New Smetka
-            y.Conf = oConfig
+            Dim oSmetka As New Smetka
+            oSmetka.Conf = oConfig
 
             If My.Computer.FileSystem.FileExists(oConfig.SourcePath & "\Smetka.txt") = True Then
-                y.TipSmetka = Smetka.ENUM_TipSmetka.NORMAL
-                y.ReadFile(oConfig.SourcePath & "\Smetka.txt")
+                oSmetka.TipSmetka = Smetka.ENUM_TipSmetka.NORMAL
+                oSmetka.ReadFile(oConfig.SourcePath & "\Smetka.txt")
             End If
 
             ' This is checked after Smetka.txt, so if both files exist, both are read and the type
             ' ends as STORNO.
             If My.Computer.FileSystem.FileExists(oConfig.SourcePath & "\Storno.txt") = True Then
-                y.TipSmetka = Smetka.ENUM_TipSmetka.STORNO
-                y.ReadFile(oConfig.SourcePath & "\Storno.txt")
+                oSmetka.TipSmetka = Smetka.ENUM_TipSmetka.STORNO
+                oSmetka.ReadFile(oConfig.SourcePath & "\Storno.txt")
             End If
 
-            l = y.GenerateSmetka
+            Lines = oSmetka.GenerateSmetka
 
             ' With no items, nothing is sent and no file is deleted.
-            If y.Stavki.Count > 0 Then
+            If oSmetka.Stavki.Count > 0 Then
                 ' inicijalizacija
                 comm.BaudRate = oConfig.BaudRate
                 comm.DtrEnable = oConfig.DTREnable
@@ -81,7 +81,7 @@ Module modMain
 
                 ' The header is sent here and again after the second ENQ, just before the payment
                 ' line.
-                DataSend(y.Header.ToCharArray)
+                DataSend(oSmetka.Header.ToCharArray)
 
                 Do While CekajOdgovor()
                     If canContinue = False Then
@@ -92,7 +92,7 @@ Module modMain
                 Loop
 
                 ' stavki
-                For Each r As String In l
+                For Each r As String In Lines
                     DataSend(r.ToCharArray)
 
                     Do While CekajOdgovor()
@@ -128,7 +128,7 @@ Module modMain
                 Loop
 
                 ' Zabelezi broj na smetka
-                DataSend(y.Header.ToCharArray)
+                DataSend(oSmetka.Header.ToCharArray)
 
                 Do While CekajOdgovor()
                     If canContinue = False Then
@@ -139,7 +139,7 @@ Module modMain
                 Loop
 
                 ' The payment line is built from the receipt total, VkupenIznos.
-                DataSend(y.FinishReceipt(y.VkupenIznos).ToCharArray)
+                DataSend(oSmetka.FinishReceipt(oSmetka.VkupenIznos).ToCharArray)
 
                 Do While CekajOdgovor()
                     If canContinue = False Then
