@@ -194,22 +194,16 @@ Module modMain
     ''' </summary>
     Private Function FormatNumber(ByVal Broj As String) As Decimal
 
-        Try
+        Dim strTempNumber() As String = Broj.Split(".")
+        Dim result As Decimal
 
-            Dim strTempNumber() As String = Broj.Split(".")
-            Dim result As Decimal
+        If strTempNumber.Length = 1 Then
+            result = CDec(Broj)
+        Else
+            result = CDec(strTempNumber(0) & strTempNumber(1)) / (10 ^ strTempNumber(1).Length)
+        End If
 
-            If strTempNumber.Length = 1 Then
-                result = CDec(Broj)
-            Else
-                result = CDec(strTempNumber(0) & strTempNumber(1)) / (10 ^ strTempNumber(1).Length)
-            End If
-
-            Return result
-
-        Catch ex As Exception
-            Throw
-        End Try
+        Return result
 
     End Function
 
@@ -371,7 +365,6 @@ Module modMain
         Dim PaymentAmount As Decimal
         Dim filestream As IO.StreamReader
         Dim isFiskalna As Boolean = False
-        Dim lstStavki As New List(Of RenlaRia.Fiscal.Razvigorec.Stavka)
         Dim isStorna As Boolean = False
 
         filestream = Nothing
@@ -586,9 +579,7 @@ Module modMain
     Private Sub ParseFileBravoStorno()
 
         Dim filestream As IO.StreamReader = Nothing
-        Dim isFiskalna As Boolean = False
         Dim lstStavki As New List(Of RenlaRia.Fiscal.Razvigorec.Stavka)
-        Dim isStorna As Boolean = False
 
         Try
             filestream = New IO.StreamReader(My.Application.Info.DirectoryPath & "\Storno.txt", System.Text.Encoding.GetEncoding(1251))
@@ -635,9 +626,7 @@ Module modMain
     Private Sub ParseFileBravoStornoS()
 
         Dim filestream As IO.StreamReader = Nothing
-        Dim isFiskalna As Boolean = False
         Dim lstStavki As New List(Of RenlaRia.Fiscal.Razvigorec.Stavka)
-        Dim isStorna As Boolean = False
 
         Try
             filestream = New IO.StreamReader(My.Application.Info.DirectoryPath & "\storno.txt", System.Text.Encoding.GetEncoding(1251))
@@ -686,7 +675,6 @@ Module modMain
         Dim PaymentAmount As Decimal
         Dim filestream As IO.StreamReader
         Dim isFiskalna As Boolean = False
-        Dim lstStavki As New List(Of RenlaRia.Fiscal.Razvigorec.Stavka)
         Dim isStorna As Boolean = False
 
         filestream = Nothing
@@ -836,7 +824,7 @@ Module modMain
     End Sub
 
     Private Sub DeviceDateTime()
-        Dim tmTemp As RenlaRia.Fiscal.Razvigorec.DeviceDateTime = New RenlaRia.Fiscal.Razvigorec.DeviceDateTime
+        Dim tmTemp As RenlaRia.Fiscal.Razvigorec.DeviceDateTime
 
         tmTemp = R.GetDeviceDateTime
 
@@ -851,7 +839,7 @@ Module modMain
 
     Public Sub ReceiptTotals()
 
-        Dim tmTemp As RenlaRia.Fiscal.Razvigorec.ReceiptTotals = New RenlaRia.Fiscal.Razvigorec.ReceiptTotals
+        Dim tmTemp As RenlaRia.Fiscal.Razvigorec.ReceiptTotals
 
         tmTemp = R.GetReceiptTotals
 
@@ -866,7 +854,7 @@ Module modMain
 
     Public Sub DailyTotals()
 
-        Dim tmTemp As RenlaRia.Fiscal.Razvigorec.DailyTotals = New RenlaRia.Fiscal.Razvigorec.DailyTotals
+        Dim tmTemp As RenlaRia.Fiscal.Razvigorec.DailyTotals
 
         tmTemp = R.GetDailyTotals
 
