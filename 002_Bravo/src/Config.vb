@@ -205,7 +205,6 @@ Public Class Config
     Public Sub ReadConfig()
 
         Dim xDoc As New Xml.XmlDocument
-        Dim m As String
 
         Try
             ' With no resolver, DTD and external entity references in the file are not fetched.
@@ -303,8 +302,7 @@ Public Class Config
             End If
 
         Catch ex As Exception
-            m = "ERROR Config.ReadConfig: " & ex.Message
-            LOG.WriteLog(m)
+            LOG.WriteLog("ERROR Config.ReadConfig: " & ex.Message)
         End Try
         xDoc = Nothing
     End Sub

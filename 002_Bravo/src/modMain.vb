@@ -28,7 +28,6 @@ Module modMain
         Dim oConfig As New Config
         oConfig.ReadConfig()
 
-        Dim m As String
         Dim Lines As List(Of String)
 
         Try
@@ -73,8 +72,7 @@ Module modMain
                 ' failed receipt's file remains. Every wait below behaves the same way.
                 Do While CekajOdgovor()
                     If canContinue = False Then
-                        m = "ERROR 5: " & _Message
-                        LOG.WriteLog(m)
+                        LOG.WriteLog("ERROR 5: " & _Message)
                         Exit Sub
                     End If
                 Loop
@@ -85,8 +83,7 @@ Module modMain
 
                 Do While CekajOdgovor()
                     If canContinue = False Then
-                        m = "ERROR Header: " & _Message
-                        LOG.WriteLog(m)
+                        LOG.WriteLog("ERROR Header: " & _Message)
                         Exit Sub
                     End If
                 Loop
@@ -97,8 +94,7 @@ Module modMain
 
                     Do While CekajOdgovor()
                         If canContinue = False Then
-                            m = "ERROR Line: " & r & " Message: " & _Message
-                            LOG.WriteLog(m)
+                            LOG.WriteLog("ERROR Line: " & r & " Message: " & _Message)
                             Exit Sub
                         End If
                     Loop
@@ -110,8 +106,7 @@ Module modMain
 
                 Do While CekajOdgovor()
                     If canContinue = False Then
-                        m = "ERROR 4: " & _Message
-                        LOG.WriteLog(m)
+                        LOG.WriteLog("ERROR 4: " & _Message)
                         Exit Sub
                     End If
                 Loop
@@ -121,8 +116,7 @@ Module modMain
 
                 Do While CekajOdgovor()
                     If canContinue = False Then
-                        m = "ERROR 5: " & _Message
-                        LOG.WriteLog(m)
+                        LOG.WriteLog("ERROR 5: " & _Message)
                         Exit Sub
                     End If
                 Loop
@@ -132,8 +126,7 @@ Module modMain
 
                 Do While CekajOdgovor()
                     If canContinue = False Then
-                        m = "ERROR Header: " & _Message
-                        LOG.WriteLog(m)
+                        LOG.WriteLog("ERROR Header: " & _Message)
                         Exit Sub
                     End If
                 Loop
@@ -143,8 +136,7 @@ Module modMain
 
                 Do While CekajOdgovor()
                     If canContinue = False Then
-                        m = "ERROR Finish Receipt: " & _Message
-                        LOG.WriteLog(m)
+                        LOG.WriteLog("ERROR Finish Receipt: " & _Message)
                         Exit Sub
                     End If
                 Loop
@@ -154,8 +146,7 @@ Module modMain
 
                 Do While CekajOdgovor()
                     If canContinue = False Then
-                        m = "ERROR Lines: " & _Message
-                        LOG.WriteLog(m)
+                        LOG.WriteLog("ERROR Lines: " & _Message)
                         Exit Sub
                     End If
                 Loop
@@ -177,8 +168,7 @@ Module modMain
             End If
 
         Catch ex As Exception
-            m = "ERROR Main: " & ex.Message
-            LOG.WriteLog(m)
+            LOG.WriteLog("ERROR Main: " & ex.Message)
         End Try
 
     End Sub
