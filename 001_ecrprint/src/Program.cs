@@ -116,8 +116,6 @@ namespace ecrprint
                         data = command.Substring(2);
                     }
 
-                    commandResult = null;
-
                     // With translate on, the data is converted to a byte array before sending;
                     // otherwise the string is passed as it is.
                     if (translate)
