@@ -824,9 +824,7 @@ Module modMain
     End Sub
 
     Private Sub DeviceDateTime()
-        Dim tmTemp As RenlaRia.Fiscal.Razvigorec.DeviceDateTime
-
-        tmTemp = R.GetDeviceDateTime
+        Dim tmTemp As RenlaRia.Fiscal.Razvigorec.DeviceDateTime = R.GetDeviceDateTime
 
         strReplyFromECR &= "###### DeviceDateTime ######" & vbCrLf
         strReplyFromECR &= "Датум на фискалниот апарат: " & tmTemp.Date & vbCrLf
@@ -839,9 +837,7 @@ Module modMain
 
     Public Sub ReceiptTotals()
 
-        Dim tmTemp As RenlaRia.Fiscal.Razvigorec.ReceiptTotals
-
-        tmTemp = R.GetReceiptTotals
+        Dim tmTemp As RenlaRia.Fiscal.Razvigorec.ReceiptTotals = R.GetReceiptTotals
 
         strReplyFromECR &= "###### ReceiptTotals ######" & vbCrLf
         strReplyFromECR &= "Реден број на сметка во денот: " & tmTemp.DailyNumber & vbCrLf
@@ -854,9 +850,7 @@ Module modMain
 
     Public Sub DailyTotals()
 
-        Dim tmTemp As RenlaRia.Fiscal.Razvigorec.DailyTotals
-
-        tmTemp = R.GetDailyTotals
+        Dim tmTemp As RenlaRia.Fiscal.Razvigorec.DailyTotals = R.GetDailyTotals
 
         strReplyFromECR &= "###### DailyTotals ######" & vbCrLf
         strReplyFromECR &= "Број на фискални сметки: " & tmTemp.Daily_counter_of_fiscal_receipts.ToString & vbCrLf
